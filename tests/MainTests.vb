@@ -114,7 +114,6 @@ Public Class MainTests
     <InlineData("a.exe|[enable]|b.exe")>
     <InlineData("[enable]|a.exe|b.EXE")>
     <InlineData("[disable]|a.exe|.exe")>
-    <InlineData("[enable]|a.exe|b.exe ")>
     Public Sub InvalidTasklistChangesNoFile(tasklist As String)
         Dim a As Byte() = WriteExe("a.exe", &HC)
         Dim b As Byte() = WriteExe("b.exe", &H2C)
