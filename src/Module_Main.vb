@@ -15,8 +15,8 @@ Module Module_Main
                     tasklist.Add(tasklist_StreamReader.ReadLine())
                 End While
                 tasklist_StreamReader.Close()
-            Catch SEx As Exception
-                MessageBox.Show("Reading tasklist file (""CALTADEX LASE Tasklist.txt"") failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & SEx.Message, [PROGRAM_NAME] & " - Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+            Catch ex As Exception
+                MessageBox.Show("Reading tasklist file (""CALTADEX LASE Tasklist.txt"") failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message, [PROGRAM_NAME] & " - Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
             End Try
 
             Dim task_EnableListOfStrings As New List(Of String)
@@ -84,8 +84,8 @@ Module Module_Main
                                     taskFile.Position = 150
                                     taskFile.WriteByte(CByte(value))
                                     retry = False
-                                Catch SEx As Exception
-                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & SEx.Message & vbNewLine & "Retry?", [PROGRAM_NAME] & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+                                Catch ex As Exception
+                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message & vbNewLine & "Retry?", [PROGRAM_NAME] & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                                     ' Yes retries this file, No moves on to the next file and
                                     ' Cancel stops all processing.
                                     aborted = (result = Windows.Forms.DialogResult.Cancel)
@@ -116,8 +116,8 @@ Module Module_Main
                                     taskFile.Position = 150
                                     taskFile.WriteByte(CByte(value))
                                     retry = False
-                                Catch SEx As Exception
-                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & SEx.Message & vbNewLine & "Retry?", [PROGRAM_NAME] & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+                                Catch ex As Exception
+                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message & vbNewLine & "Retry?", [PROGRAM_NAME] & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                                     aborted = (result = Windows.Forms.DialogResult.Cancel)
                                     retry = (result = Windows.Forms.DialogResult.Yes)
                                 End Try
