@@ -16,7 +16,7 @@ Module Module_Main
                 End While
                 tasklist_StreamReader.Close()
             Catch ex As Exception
-                MessageBox.Show("Reading tasklist file (""CALTADEX LASE Tasklist.txt"") failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message, [PROGRAM_NAME] & " - Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                MessageBox.Show("Reading tasklist file (""CALTADEX LASE Tasklist.txt"") failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message, PROGRAM_NAME & " - Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
             End Try
 
             Dim task_EnableListOfStrings As New List(Of String)
@@ -85,7 +85,7 @@ Module Module_Main
                                     taskFile.WriteByte(CByte(value))
                                     retry = False
                                 Catch ex As Exception
-                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message & vbNewLine & "Retry?", [PROGRAM_NAME] & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message & vbNewLine & "Retry?", PROGRAM_NAME & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                                     ' Yes retries this file, No moves on to the next file and
                                     ' Cancel stops all processing.
                                     aborted = (result = Windows.Forms.DialogResult.Cancel)
@@ -97,7 +97,7 @@ Module Module_Main
                             End While
                         Else
                             ' OK continues with the next file. Cancel stops all remaining tasks.
-                            aborted = MessageBox.Show("File (""" & fileName & """) does not exist.", [PROGRAM_NAME] & " - Warning", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Cancel
+                            aborted = MessageBox.Show("File (""" & fileName & """) does not exist.", PROGRAM_NAME & " - Warning", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Cancel
                         End If
                     Next
                     For taskLine = 0 To task_DisableListOfStrings.Count - 1 Step 1
@@ -117,26 +117,26 @@ Module Module_Main
                                     taskFile.WriteByte(CByte(value))
                                     retry = False
                                 Catch ex As Exception
-                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message & vbNewLine & "Retry?", [PROGRAM_NAME] & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+                                    Dim result As DialogResult = MessageBox.Show("Modifying file (""" & fileName & """) failed." & vbNewLine & "Windows threw this exception:" & vbNewLine & ex.Message & vbNewLine & "Retry?", PROGRAM_NAME & " - Error", MessageBoxButtons.YesNoCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                                     aborted = (result = Windows.Forms.DialogResult.Cancel)
                                     retry = (result = Windows.Forms.DialogResult.Yes)
                                 End Try
                                 If (Not taskFile Is Nothing) Then taskFile.Close()
                             End While
                         Else
-                            aborted = MessageBox.Show("File (""" & fileName & """) does not exist.", [PROGRAM_NAME] & " - Warning", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Cancel
+                            aborted = MessageBox.Show("File (""" & fileName & """) does not exist.", PROGRAM_NAME & " - Warning", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Cancel
                         End If
                     Next
                 Else
-                    MessageBox.Show("Tasklist file (""CALTADEX LASE Tasklist.txt"") does not contain any tasks. Please add tasks as described in the manual.", [PROGRAM_NAME] & " - Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+                    MessageBox.Show("Tasklist file (""CALTADEX LASE Tasklist.txt"") does not contain any tasks. Please add tasks as described in the manual.", PROGRAM_NAME & " - Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
                 End If
             Else
-                MessageBox.Show("Tasklist file (""CALTADEX LASE Tasklist.txt"") is invalid. Please create one as described in the manual.", [PROGRAM_NAME] & " - Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
+                MessageBox.Show("Tasklist file (""CALTADEX LASE Tasklist.txt"") is invalid. Please create one as described in the manual.", PROGRAM_NAME & " - Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
             End If
         Else
-            MessageBox.Show("Tasklist file (""CALTADEX LASE Tasklist.txt"") not found. Please create one as described in the manual.", [PROGRAM_NAME] & " - Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
+            MessageBox.Show("Tasklist file (""CALTADEX LASE Tasklist.txt"") not found. Please create one as described in the manual.", PROGRAM_NAME & " - Warning", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
         End If
         ' This message is shown on every path, including after errors and Cancel.
-        MessageBox.Show("Finished." & vbNewLine & "http://www.software-vendor.example", [PROGRAM_NAME] & " - Information", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
+        MessageBox.Show("Finished." & vbNewLine & "http://www.software-vendor.example", PROGRAM_NAME & " - Information", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
     End Sub
 End Module
