@@ -62,7 +62,7 @@ Module Module_Main
                     Dim taskLine As Integer
                     ' All enable tasks run before any disable task, so a file listed in both
                     ' sections ends with the bit cleared.
-                    For taskLine = 0 To task_EnableListOfStrings.Count - 1 Step 1
+                    For taskLine = 0 To task_EnableListOfStrings.Count - 1
                         ' Cancel from any dialog skips every remaining file in both lists.
                         If aborted Then Exit For
                         Dim fileName As String = task_EnableListOfStrings.Item(taskLine)
@@ -100,7 +100,7 @@ Module Module_Main
                             aborted = MessageBox.Show("File (""" & fileName & """) does not exist.", PROGRAM_NAME & " - Warning", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Cancel
                         End If
                     Next
-                    For taskLine = 0 To task_DisableListOfStrings.Count - 1 Step 1
+                    For taskLine = 0 To task_DisableListOfStrings.Count - 1
                         If aborted Then Exit For
                         Dim fileName As String = task_DisableListOfStrings.Item(taskLine)
                         If File.Exists(fileName) Then
